@@ -12,6 +12,7 @@ Partial Friend NotInheritable Class Globals
         MyBase.New()
     End Sub
 
+    Private Shared _OutlookPoint As OutlookPoint
     ''' <summary>
     ''' Set once. Any second assignment throws NotSupportedException, even with the same instance.
     ''' </summary>
@@ -43,6 +44,7 @@ Partial Friend NotInheritable Class Globals
         End Set
     End Property
 
+    Private Shared _ThisRibbonCollection As ThisRibbonCollection
     Friend Shared ReadOnly Property Ribbons() As ThisRibbonCollection
         Get
             ' Built on first use from _factory, so Factory must be assigned before Ribbons is

@@ -7,6 +7,11 @@ Imports Microsoft.Office.Tools.Ribbon
 Public Class Tab2
 
     ''' <summary>
+    ''' The add-in whose Click handlers the buttons call; set by CustomizeRibbon and ClickSettings.
+    ''' </summary>
+    Public Property EventHandler As OutlookPoint
+
+    ''' <summary>
     ''' Handles clauses bind to the designer's WithEvents buttons; renaming a button there must be
     ''' matched here.
     ''' </summary>
