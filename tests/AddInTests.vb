@@ -79,7 +79,11 @@ Partial Public Class AddInTests
         Dim worker As New Threading.Thread(Sub() LogActivity("logged from a worker"))
         AddInHost.Run(Sub() Globals.Ribbons.Ribbon1.ButtonActivity.PerformClick())
         worker.Start()
-        AddInHost.WaitFor(Function() fActivity.ListActivity.Items.Cast(Of String).Any(Function(line) line.EndsWith("logged from a worker")))
+        AddInHost.WaitFor(Function()
+                              Dim listed As Boolean
+                              AddInHost.Run(Sub() listed = fActivity.ListActivity.Items.Cast(Of String).Any(Function(line) line.EndsWith("logged from a worker")))
+                              Return listed
+                          End Function)
         Assert.True(fActivity.Visible)
 
         AddInHost.Run(Sub() CType(fActivity, Form).Close())

@@ -91,10 +91,10 @@ Namespace Microsoft.Office.Tools.Outlook
     End Interface
 
     Public Class FormRegionCollectionBase
-        Inherits ObjectModel.ReadOnlyCollection(Of IFormRegion)
+        Private ReadOnly _formRegions As IList(Of IFormRegion)
 
         Public Sub New(list As IList(Of IFormRegion))
-            MyBase.New(list)
+            _formRegions = list
         End Sub
     End Class
 

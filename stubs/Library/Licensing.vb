@@ -47,12 +47,7 @@ Namespace PresentationPoint.Library
         Public Sub ShowAbout(ByVal Left As Integer, ByVal Top As Integer, ByVal Width As Integer, ByVal Height As Integer, ByVal Language As String, ByVal ProductName As String, ByVal ProductLongName As String, ByVal AboutImage As Image, ByVal DisableOrderButton As Boolean, ByVal DisableActivateButton As Boolean, ByVal DisableUnlockButton As Boolean, ByVal DisableDeactivateButton As Boolean, ByVal Copyright As String)
             _App.Logging.LogMessageToFile("About " & ProductCode & " " & Language & " " & ProductVersion)
 
-            Dim state As String = "Not licensed"
-            If IsLicensed Then
-                state = "Licensed"
-            ElseIf IsDemo Then
-                state = "Demo"
-            End If
+            Dim state As String = If(IsLicensed, "Licensed", If(IsDemo, "Demo", "Not licensed"))
 
             Using frm As New Form, lbl As New Label, btn As New Button, pic As New PictureBox
                 frm.Text = "About " & ProductName

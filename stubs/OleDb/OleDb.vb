@@ -2,8 +2,6 @@
 ' makes and hands the work to SQLite through Mono.Data.Sqlite. On Windows the real OLE DB provider
 ' serves instead. The Data Source of the connection string names the SQLite file; the Provider is
 ' ignored.
-Imports System.Collections
-Imports System.Collections.Generic
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
