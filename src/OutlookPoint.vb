@@ -209,11 +209,10 @@ Public NotInheritable Class OutlookPoint
                 'Set new parameters
                 Dim tEvent As DataTable = _dsConfig.Tables("FolderSettings")
                 ' Deletes from the end so the remaining indexes stay valid while rows are removed.
-                ' AcceptChanges then removes the deleted rows for good.
+                ' The deletions count as changes until AcceptChanges, after the XML is written.
                 For i As Integer = tEvent.Rows.Count - 1 To 0 Step -1
                     tEvent.Rows(i).Delete()
                 Next
-                tEvent.AcceptChanges()
 
                 For Each nodePage As System.Windows.Forms.TreeNode In fSettings.TreeView1.Nodes
                     For Each nodeFolder As System.Windows.Forms.TreeNode In nodePage.Nodes
@@ -280,6 +279,7 @@ Public NotInheritable Class OutlookPoint
                 If _dsConfig.HasChanges Then
                     _dsConfig.WriteXml(_configfile, System.Data.XmlWriteMode.WriteSchema)
                 End If
+                tEvent.AcceptChanges()
                 tEvent = Nothing
 
                 ' Blocks the calling thread for 3 s before asking for an early pass.

@@ -39,7 +39,7 @@ Partial Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub Settings_SavesAddedConnectionAndLoadsItBack()
+    Public Sub Settings_SavesAddedConnectionLoadsItBackAndSavesItsRemoval()
         Dim inbox As Outlook.MAPIFolder = MailFolder("Inbox")
         Dim database As String = NewDatabase()
         AddInHost.Run(Sub()
@@ -49,6 +49,7 @@ Partial Public Class AddInTests
                                                  settings.TreeView1.SelectedNode = settings.TreeView1.Nodes(0)
                                                  settings.ButtonAdd.PerformClick()
                                                  Dim mail As MailProperties = settings.TreeView1.SelectedNode.Tag
+                                                 Assert.Equal(modVars.DefaultDatabase, mail.Database)
                                                  mail.Name = "Saved inbox"
                                                  mail.Folder = inbox.EntryID & "|" & inbox.StoreID
                                                  mail.Database = database
@@ -66,12 +67,19 @@ Partial Public Class AddInTests
                           AddInHost.OnDialog(Sub(dialog)
                                                  Dim settings As frmSettings = dialog
                                                  shown = settings.TreeView1.Nodes(0).Nodes.Cast(Of TreeNode).Select(Function(n) n.Tag).OfType(Of MailProperties).Single(Function(m) m.Name = "Saved inbox")
-                                                 settings.ButtonCancel.PerformClick()
+                                                 For Each page As TreeNode In settings.TreeView1.Nodes
+                                                     Do While page.Nodes.Count > 0
+                                                         settings.TreeView1.SelectedNode = page.Nodes(0)
+                                                         settings.ButtonRemove.PerformClick()
+                                                     Loop
+                                                 Next
+                                                 settings.ButtonOK.PerformClick()
                                              End Sub)
                           Globals.Ribbons.Ribbon1.ButtonSettings.PerformClick()
                       End Sub)
         Assert.Equal("Inbox", shown.Folder)
         Assert.Equal(inbox.StoreID, shown.StoreID)
+        Assert.Empty(ReadConfig().Tables("FolderSettings").Rows)
     End Sub
 
     <Fact>
