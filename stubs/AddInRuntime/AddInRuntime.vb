@@ -171,12 +171,6 @@ Namespace Microsoft.Office.Tools.Ribbon
 
     Public Class RibbonControlEventArgs
         Inherits EventArgs
-
-        Public Sub New(control As RibbonControl)
-            Me.Control = control
-        End Sub
-
-        Public ReadOnly Property Control As RibbonControl
     End Class
 
     ''' <summary>
@@ -228,7 +222,7 @@ Namespace Microsoft.Office.Tools.Ribbon
         ''' The host calls this when the user clicks the button.
         ''' </summary>
         Public Sub PerformClick()
-            RaiseEvent Click(Me, New RibbonControlEventArgs(Me))
+            RaiseEvent Click(Me, New RibbonControlEventArgs)
         End Sub
     End Class
 

@@ -305,12 +305,6 @@ Namespace Microsoft.Office.Interop.Outlook
         ''' </summary>
         Public Property IncludeRecurrences As Boolean
 
-        Public ReadOnly Property Parent As MAPIFolder
-            Get
-                Return _folder
-            End Get
-        End Property
-
         Public Function Add(Optional type As Object = Nothing) As Object
             Return _folder.NewItem(If(type Is Nothing, CType(Nothing, OlItemType?), CType(type, OlItemType)))
         End Function
