@@ -61,9 +61,11 @@ Public Class ContactProperties
         Set(value As String)
             If value <> "" And value <> "|" Then
                 Dim folderlist() As String = value.Split("|")
+                ' The name is looked up before the IDs are stored. If Outlook cannot resolve them,
+                ' this throws and leaves the connection as it was, with no Changed event.
+                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(folderlist(0), If(folderlist.GetUpperBound(0) >= 1, folderlist(1), _storeid)).Name
                 If folderlist.GetUpperBound(0) >= 0 Then _folderid = value.Split("|")(0)
                 If folderlist.GetUpperBound(0) >= 1 Then _storeid = value.Split("|")(1)
-                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(_folderid, _storeid).Name
                 RaiseEvent Changed()
             End If
         End Set

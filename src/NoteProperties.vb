@@ -68,12 +68,12 @@ Public Class NoteProperties
             ' separator is ignored and raises nothing.
             If value <> "" And value <> "|" Then
                 Dim folderlist() As String = value.Split("|")
+                ' The name is looked up before the IDs are stored. If Outlook cannot resolve them,
+                ' this throws and leaves the connection as it was, with no Changed event.
+                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(folderlist(0), If(folderlist.GetUpperBound(0) >= 1, folderlist(1), _storeid)).Name
                 If folderlist.GetUpperBound(0) >= 0 Then _folderid = value.Split("|")(0)
                 ' With no separator, only the entry ID changes and the previous store ID stays.
                 If folderlist.GetUpperBound(0) >= 1 Then _storeid = value.Split("|")(1)
-                ' The IDs are stored before this lookup. If Outlook cannot resolve them, it
-                ' throws, the name stays old and Changed is not raised.
-                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(_folderid, _storeid).Name
                 RaiseEvent Changed()
             End If
         End Set
@@ -143,19 +143,20 @@ Public Class NoteProperties
         End Function
 
         Public Overrides Function EditValue(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal provider As System.IServiceProvider, ByVal value As Object) As Object
-            Dim ofd As OpenFileDialog = New OpenFileDialog
-            ' Starts the dialog on the current path when one is set.
-            If Not value Is Nothing Then ofd.FileName = value.ToString()
-            ofd.Title = "Select your OutlookPoint Microsoft Access database"
-            ' Access database files are shown by default, with all files as a second choice.
-            ofd.Filter = "Microsoft Access databases|*.mdb;*.mde;*.accdb|All Files|*.*"
-            If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                Return ofd.FileName
-            Else
-                ' On cancel, the base editor returns the value it was given, leaving the property
-                ' unchanged.
-                Return MyBase.EditValue(context, provider, value)
-            End If
+            Using ofd As OpenFileDialog = New OpenFileDialog
+                ' Starts the dialog on the current path when one is set.
+                If Not value Is Nothing Then ofd.FileName = value.ToString()
+                ofd.Title = "Select your OutlookPoint Microsoft Access database"
+                ' Access database files are shown by default, with all files as a second choice.
+                ofd.Filter = "Microsoft Access databases|*.mdb;*.mde;*.accdb|All Files|*.*"
+                If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                    Return ofd.FileName
+                Else
+                    ' On cancel, the base editor returns the value it was given, leaving the property
+                    ' unchanged.
+                    Return MyBase.EditValue(context, provider, value)
+                End If
+            End Using
         End Function
     End Class
 

@@ -413,6 +413,11 @@ Public NotInheritable Class OutlookPoint
             _tmrProcessFolders.Start()
         End If
     End Sub
+    ''' <summary>
+    ''' One pass at a time: a pass asked for while another runs, by SynchronizeFoldersNow restarting
+    ''' the timer, waits for it to end.
+    ''' </summary>
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Public Sub SynchronizeFolders()
         Try
             ' Stops and drops the processors of the previous pass, so each pass rebuilds them from
@@ -596,8 +601,8 @@ Public NotInheritable Class OutlookPoint
     End Sub
     ''' <summary>
     ''' Runs on a thread-pool thread, because the timer has no synchronizing object. AutoReset is
-    ''' off and the timer is restarted only in Finally, so a pass never overlaps another, and a long
-    ''' pass just pushes the next one back.
+    ''' off and the timer is restarted in Finally, so a long pass just pushes the next one back; a
+    ''' tick that SynchronizeFoldersNow brings during a pass waits in SynchronizeFolders.
     ''' </summary>
     Private Sub _tmrProcessFolders_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles _tmrProcessFolders.Elapsed
         Try

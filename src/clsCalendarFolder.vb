@@ -25,7 +25,7 @@ Public Class clsCalendarFolder
     ''' Lets only one ProcessDeleted pass run at a time. Later passes poll every 100 ms until it
     ''' clears.
     ''' </summary>
-    Private _Busy As Boolean = False
+    Private _Busy As Integer = 0
 
     Sub New(value As CalendarProperties)
         Try
@@ -102,12 +102,14 @@ Public Class clsCalendarFolder
             Return _Enabled
         End Get
     End Property
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Sub SynchronizeFolder()
         If _Enabled Then
-            ' Waits for any running sync, so each instance has at most one sync worker. The
-            ' calling thread blocks until that worker ends.
-            If _BackgroundWorker IsNot Nothing Then _BackgroundWorker.Join()
-            If _BackgroundWorker IsNot Nothing Then _BackgroundWorker.Abort()
+            ' Waits for any running sync, so each instance has at most one sync worker; callers on
+            ' other threads, the timer and the item events, take their turn. The calling thread
+            ' blocks until that worker ends. The field is read once, as the worker clears it.
+            _BackgroundWorker?.Join()
+            _BackgroundWorker?.Abort()
             LogActivity(_FullFolderPath & ": Synchronize calendar folder")
             _BackgroundWorker = New Thread(AddressOf SynchronizeFolderWorker)
             _BackgroundWorker.Priority = ThreadPriority.Lowest
@@ -170,6 +172,7 @@ Public Class clsCalendarFolder
             LogActivity(_FullFolderPath & ": Synchronization done")
 
         Catch ex As Exception
+            LogActivity(_FullFolderPath & ": Synchronization failed: " & ex.Message)
         Finally
             ' Cleared so the next SynchronizeFolder and Stop skip the Join.
             _BackgroundWorker = Nothing
@@ -183,9 +186,9 @@ Public Class clsCalendarFolder
     ''' Inserts or updates one TblCalendar row. It opens its own connection for every item.
     ''' </summary>
     Private Sub ProcessItem(value As Microsoft.Office.Interop.Outlook.AppointmentItem, itemStart As Date, itemEnd As Date)
+        Dim conn As New OleDb.OleDbConnection
         Try
 
-            Dim conn As New OleDb.OleDbConnection
             conn.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
             conn.Open()
 
@@ -255,41 +258,46 @@ Public Class clsCalendarFolder
             End If
 
             sqlAdapter.Update(tblCalendar)
-            conn.Close()
 
 
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Failed to process item: " & ex.Message)
             ' Continue processing even if an error occured
+        Finally
+            conn.Close()
         End Try
     End Sub
     ''' <summary>
-    ''' Repeats DeleteBlock until a block deletes nothing. Rows past the first 100 are only reached
-    ''' while earlier blocks keep deleting.
+    ''' Repeats DeleteBlock until a block reads no rows. Each block starts after the last row of the
+    ''' one before, so every row of the folder is reached.
     ''' </summary>
     Private Sub ProcessDeleted()
         ' Delete deleted items
         Try
-            While _Busy
+            ' The flag is tested and set in one step.
+            While Interlocked.CompareExchange(_Busy, 1, 0) <> 0
                 Thread.Sleep(100)
             End While
-            _Busy = True
             LogActivity(_FullFolderPath & ": Looking for deletions")
             Dim TotalDeleted As Double = 0
-            Dim LastDeleted = DeleteBlock()
+            Dim LastID As Integer = 0
+            Dim LastDeleted = DeleteBlock(LastID)
             TotalDeleted += LastDeleted
-            While (LastDeleted > 0) 'After deleting a block of 100 (even with error!) may have more rows to process
-                LastDeleted = DeleteBlock()
+            While (LastID > 0) 'After a block of 100 (even with error!) may have more rows to process
+                LastDeleted = DeleteBlock(LastID)
                 TotalDeleted += LastDeleted
             End While
             LogActivity(_FullFolderPath & ": Deletions done: " & TotalDeleted & " record(s)")
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Item delete failed: " & ex.Message)
         Finally
-            _Busy = False
+            _Busy = 0
         End Try
     End Sub
-    Private Function DeleteBlock() As Double
+    ''' <summary>
+    ''' Checks the rows after lastID, and sets lastID to the last row ID read, or 0 when none was.
+    ''' </summary>
+    Private Function DeleteBlock(ByRef lastID As Integer) As Double
         Dim x As Double = 0
         Dim conn As New OleDb.OleDbConnection
         conn.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
@@ -299,17 +307,19 @@ Public Class clsCalendarFolder
         Dim tblCalendar As New DataTable
         Dim selcmd As New OleDbCommand
         selcmd.CommandType = CommandType.Text
-        selcmd.CommandText = "SELECT TOP 100 * FROM TblCalendar WHERE FullFolderName = ?"
+        selcmd.CommandText = "SELECT TOP 100 * FROM TblCalendar WHERE FullFolderName = ? AND ID > ? ORDER BY ID"
         selcmd.Parameters.AddWithValue("@FullFolderName", _FullFolderPath & "")
+        selcmd.Parameters.AddWithValue("@ID", lastID)
         selcmd.Connection = conn
         Dim sqlAdapter As New OleDbDataAdapter(selcmd)
         sqlAdapter.Fill(tblCalendar)
+        lastID = If(tblCalendar.Rows.Count = 0, 0, tblCalendar.Rows(tblCalendar.Rows.Count - 1)("ID"))
 
-        ' Delete command
-        Dim delcmd As New OleDbCommand("DELETE FROM TblCalendar WHERE FullFolderName = @FullFolderName AND EntryID = @EntryID", conn)
+        ' Delete command. Occurrences of a series share the EntryID, so Start picks the one row.
+        Dim delcmd As New OleDbCommand("DELETE FROM TblCalendar WHERE FullFolderName = @FullFolderName AND EntryID = @EntryID AND Start = @Start", conn)
         delcmd.Parameters.Add("@FullFolderName", OleDbType.VarChar, 255, "FullFolderName")
         delcmd.Parameters.Add("@EntryID", OleDbType.VarChar, 255, "EntryID")
-        delcmd.Parameters.Add("@Start", OleDbType.Date)
+        delcmd.Parameters.Add("@Start", OleDbType.Date, 0, "Start")
         sqlAdapter.DeleteCommand = delcmd
 
         Dim items As Outlook.Items = _mapifolder.Items
@@ -357,9 +367,9 @@ Public Class clsCalendarFolder
                     Dim subj As String = k.Subject
                     stp.ToString()
                     sep.ToString()
-                    ' A row is kept if any in-window appointment has its EntryID. Start is not
-                    ' compared here.
-                    If k.EntryID = r("EntryID") Then
+                    ' A row is kept if an in-window appointment has its EntryID and, for an
+                    ' occurrence of a series, its Start, as ProcessItem keys the rows.
+                    If k.EntryID = r("EntryID") AndAlso (Not k.IsRecurring OrElse r("Start") = stp) Then
                         PPLib.Logging.LogMessageToFile("p1")
                         If sep >= Today.AddDays(-_Properties.DaysBack) And stp <= Today.AddDays(_Properties.DaysForward) Then
                             PPLib.Logging.LogMessageToFile("p2")
@@ -378,7 +388,7 @@ Public Class clsCalendarFolder
                     Thread.Sleep(1000)
                 End If
             Catch ex As Exception
-                LogActivity(_FullFolderPath & ": Item delete " & value.Subject & " failed : " & ex.Message)
+                LogActivity(_FullFolderPath & ": Item delete " & r("Subject") & " failed : " & ex.Message)
                 ' Continue with next record in error
             End Try
         Next

@@ -20,7 +20,7 @@ Public Class clsContactFolder
     Private WithEvents _Tmr As Timers.Timer
     Private _TimerNextRun As Date
 
-    Private _Busy As Boolean = False
+    Private _Busy As Integer = 0
 
     ''' <summary>
     ''' Does nothing unless the settings are enabled and name an existing database and a folder ID.
@@ -180,6 +180,7 @@ Public Class clsContactFolder
                        ": Synchronization done")
 
         Catch ex As Exception
+            LogActivity(_FullFolderPath & ": Synchronization failed: " & ex.Message)
         Finally
             ' Cleared so SynchronizeFolder and Stop see no running worker.
             _BackgroundWorker = Nothing
@@ -192,9 +193,9 @@ Public Class clsContactFolder
     ''' not raised.
     ''' </summary>
     Private Sub ProcessItem(ByVal value As ContactItem)
+        Dim cn As New OleDbConnection
         Try
 
-            Dim cn As New OleDbConnection
             With cn
                 .ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" &
                 _Properties.Database & ";"
@@ -334,35 +335,34 @@ Public Class clsContactFolder
 
             da.Update(dt)
 
-            cn.Close()
-
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Failed to process item: " & ex.Message)
 
         Finally
-
+            cn.Close()
         End Try
     End Sub
 
     Private Sub ProcessDeleted()
         Try
             ' Serializes deletion sweeps. They can be started both by the full synchronization and
-            ' by every ItemRemove event, each on its own thread.
-            Do While _Busy
+            ' by every ItemRemove event, each on its own thread. The flag is tested and set in one
+            ' step.
+            Do While Interlocked.CompareExchange(_Busy, 1, 0) <> 0
                 Thread.Sleep(100)
             Loop
-            _Busy = True
 
             LogActivity(_FullFolderPath & ": Looking for deletions")
             Dim rowcount As Double = 0
             Dim deleted As Double
-            ' DeleteBlock checks at most 100 rows per call, and the loop repeats only while the
-            ' previous block removed something. If every row for this folder is stale, 250 rows go
-            ' in blocks of 100, 100 and 50, and then a final block returns 0.
-            deleted = DeleteBlock()
+            Dim lastID As Integer = 0
+            ' DeleteBlock checks at most 100 rows per call, each block after the last row of the
+            ' one before, and the loop repeats while the previous block read something. 250 rows
+            ' go in blocks of 100, 100 and 50, and then a final empty block ends the pass.
+            deleted = DeleteBlock(lastID)
             rowcount += deleted
-            Do While deleted > 0
-                deleted = DeleteBlock()
+            Do While lastID > 0
+                deleted = DeleteBlock(lastID)
                 rowcount += deleted
             Loop
 
@@ -370,15 +370,16 @@ Public Class clsContactFolder
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Item delete failed: " & ex.Message)
         Finally
-            _Busy = False
+            _Busy = 0
         End Try
     End Sub
 
     ''' <summary>
-    ''' Reads up to 100 rows for this folder, deletes those whose EntryID no longer matches any
-    ''' contact, and returns how many were deleted.
+    ''' Reads up to 100 rows for this folder after lastID, deletes those whose EntryID no longer
+    ''' matches any contact, and returns how many were deleted. lastID is set to the last row ID
+    ''' read, or 0 when none was.
     ''' </summary>
-    Private Function DeleteBlock() As Double
+    Private Function DeleteBlock(ByRef lastID As Integer) As Double
         Dim cn As New OleDbConnection
         With cn
             .ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
@@ -392,13 +393,15 @@ Public Class clsContactFolder
             ' Restricted to this folder's rows, so contacts synced from other folders into the
             ' same table are never checked or deleted here.
             .CommandText = "SELECT TOP 100 * FROM TblContacts WHERE " &
-                            "FullFolderName = @FullFolderName"
+                            "FullFolderName = @FullFolderName AND ID > @ID ORDER BY ID"
             .Parameters.AddWithValue("@FullFolderName", _FullFolderPath)
+            .Parameters.AddWithValue("@ID", lastID)
             .Connection = cn
         End With
 
         Dim da As New OleDbDataAdapter(cm)
         da.Fill(dt)
+        lastID = If(dt.Rows.Count = 0, 0, dt.Rows(dt.Rows.Count - 1)("ID"))
 
         Dim del As New OleDbCommand("DELETE FROM TblContacts WHERE " &
                                 "FullFolderName = @FullFolderName AND " &
@@ -449,7 +452,7 @@ Public Class clsContactFolder
                     Thread.Sleep(1000)
                 End If
             Catch ex As Exception
-                LogActivity(_FullFolderPath & ": Item delete " & cIt.FullName & " failed : " & ex.Message)
+                LogActivity(_FullFolderPath & ": Item delete " & dr("FullName") & " failed : " & ex.Message)
             End Try
         Next
 

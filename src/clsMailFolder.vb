@@ -20,7 +20,7 @@ Public Class clsMailFolder
     Private WithEvents _Items As Outlook.Items
     Private WithEvents _Tmr As System.Timers.Timer
     Private _TimerNextRun As DateTime
-    Private _Busy As Boolean = False
+    Private _Busy As Integer = 0
 
     ''' <summary>
     ''' A disabled configuration, an empty database or folder ID, or a missing database file leaves
@@ -122,14 +122,10 @@ Public Class clsMailFolder
         End If
 
         ' Stop the background worker
-        If Not _BackgroundWorker Is Nothing Then
-            ' Join blocks until a running sync ends, so a new sync starts only after the previous
-            ' one has finished.
-            _BackgroundWorker.Join()
-        End If
-        If Not _BackgroundWorker Is Nothing Then
-            _BackgroundWorker.Abort()
-        End If
+        ' Join blocks until a running sync ends, so a new sync starts only after the previous
+        ' one has finished. The field is read once, as the worker clears it when it ends.
+        _BackgroundWorker?.Join()
+        _BackgroundWorker?.Abort()
 
         LogActivity(_FullFolderPath & ": Synchronize mail folder")
 
@@ -143,7 +139,7 @@ Public Class clsMailFolder
     End Sub
 
     ''' <summary>
-    ''' Exceptions are swallowed; the Finally block clears the worker reference so SynchronizeFolder
+    ''' Exceptions are logged; the Finally block clears the worker reference so SynchronizeFolder
     ''' sees no running worker.
     ''' </summary>
     Private Sub SynchronizeFolderWorker()
@@ -185,7 +181,7 @@ Public Class clsMailFolder
 
             LogActivity(_FullFolderPath & ": Synchronization done")
         Catch ex As Exception
-
+            LogActivity(_FullFolderPath & ": Synchronization failed: " & ex.Message)
         Finally
             _BackgroundWorker = Nothing
         End Try
@@ -195,9 +191,9 @@ Public Class clsMailFolder
     ''' Opens its own connection per mail. Failures are logged and the mail is skipped.
     ''' </summary>
     Private Sub ProcessItem(value As Outlook.MailItem)
+        ' Create connection
+        Dim MailDBConn As New Data.OleDb.OleDbConnection
         Try
-            ' Create connection
-            Dim MailDBConn As New Data.OleDb.OleDbConnection
             MailDBConn.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" &
                 _Properties.Database & ";"
             MailDBConn.Open()
@@ -286,34 +282,33 @@ Public Class clsMailFolder
             End If
 
             MailDBDa.Update(dtMail)
-
-            MailDBConn.Close()
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Failed to process item: " & ex.Message)
+        Finally
+            MailDBConn.Close()
         End Try
     End Sub
 
 
     Private Sub ProcessDeleted()
         Try
-            ' Wait for another thread to finish its deletions
-            While _Busy
+            ' Wait for another thread to finish its deletions; the flag is tested and set in one step
+            While Threading.Interlocked.CompareExchange(_Busy, 1, 0) <> 0
                 System.Threading.Thread.Sleep(100)
             End While
-
-            _Busy = True
 
             LogActivity(_FullFolderPath & ": Looking for deletions")
             Dim delcount As Double = 0
 
-            Dim delres As Double = DeleteBlock()
+            Dim lastID As Integer = 0
+            Dim delres As Double = DeleteBlock(lastID)
 
             delcount += delres
 
-            ' Repeats while the previous block removed rows; the first block with no stale rows
-            ' ends the pass.
-            While delres > 0
-                delres = DeleteBlock()
+            ' Repeats while the previous block read rows; each block starts after the last row
+            ' of the one before, and the first empty block ends the pass.
+            While lastID > 0
+                delres = DeleteBlock(lastID)
                 delcount += delres
             End While
 
@@ -321,14 +316,15 @@ Public Class clsMailFolder
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Item delete failed: " & ex.Message)
         Finally
-            _Busy = False
+            _Busy = 0
         End Try
     End Sub
 
     ''' <summary>
-    ''' Returns the number of rows in this block whose mail was not found in the folder.
+    ''' Returns the number of rows in this block whose mail was not found in the folder. The block
+    ''' holds the rows after lastID, which is set to the block's last row ID, or 0 when it is empty.
     ''' </summary>
-    Private Function DeleteBlock() As Double
+    Private Function DeleteBlock(ByRef lastID As Integer) As Double
         ' Create connection
         Dim MailDBConn As New Data.OleDb.OleDbConnection
         MailDBConn.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" &
@@ -343,14 +339,16 @@ Public Class clsMailFolder
             .CommandType = CommandType.Text
             ' TOP 100 bounds each block, and each stale row adds a one second pause, up to 100
             ' seconds per block.
-            .CommandText = "SELECT TOP 100 * FROM TblMail WHERE FullFolderName = ?"
+            .CommandText = "SELECT TOP 100 * FROM TblMail WHERE FullFolderName = ? AND ID > ? ORDER BY ID"
             .Parameters.AddWithValue("@FullFolderName", _FullFolderPath)
+            .Parameters.AddWithValue("@ID", lastID)
             .Connection = MailDBConn
         End With
         ' Create a dataadapter
         Dim MailDBDa As New Data.OleDb.OleDbDataAdapter(MailDBCmd)
         ' Fill Mail dataTable
         MailDBDa.Fill(dtMail)
+        lastID = If(dtMail.Rows.Count = 0, 0, dtMail.Rows(dtMail.Rows.Count - 1)("ID"))
 
         ' Setup deletecommand
         Dim DelCmd As New Data.OleDb.OleDbCommand("DELETE FROM TblMail WHERE FullFolderName = @FullFolderName AND EntryID = @EntryID", MailDBConn)
@@ -399,7 +397,7 @@ Public Class clsMailFolder
                     System.Threading.Thread.Sleep(1000)
                 End If
             Catch ex As Exception
-                LogActivity(_FullFolderPath & ": Item delete " & mailItem.Subject & " failed : " & ex.Message)
+                LogActivity(_FullFolderPath & ": Item delete " & dr("Subject") & " failed : " & ex.Message)
             End Try
         Next
 

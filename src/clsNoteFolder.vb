@@ -21,7 +21,7 @@ Public Class clsNoteFolder
     Private WithEvents _Tmr As Timers.Timer
     Private _TimerNextRun As DateTime
     Private _Enabled As Boolean
-    Private _Busy As Boolean = False
+    Private _Busy As Integer = 0
     Public Sub New(ByVal value As NoteProperties)
         Try
             ' Each early exit leaves _Enabled False with no events or timer, so SynchronizeFolder
@@ -85,8 +85,9 @@ Public Class clsNoteFolder
     Public Sub SynchronizeFolder()
         '   If synchronization is enabled for this folder it will be synchronized between Notes and SQL
         If _Enabled = True Then
-            If Not IsNothing(_BackgroundWorker) Then _BackgroundWorker.Join()
-            If Not IsNothing(_BackgroundWorker) Then _BackgroundWorker.Abort()
+            ' The field is read once, as the worker clears it when it ends.
+            _BackgroundWorker?.Join()
+            _BackgroundWorker?.Abort()
             LogActivity(_FullFolderPath & ": Synchronize notes folder")
             _BackgroundWorker = New Threading.Thread(New Threading.ThreadStart(AddressOf Me.SynchronizeFolderWorker))
             _BackgroundWorker.Priority = Threading.ThreadPriority.Lowest
@@ -127,6 +128,7 @@ Public Class clsNoteFolder
             ProcessDeleted()
             LogActivity(_FullFolderPath & ": Synchronization done")
         Catch ex As Exception
+            LogActivity(_FullFolderPath & ": Synchronization failed: " & ex.Message)
         Finally
             ' Clearing the field lets the next SynchronizeFolder start without joining a finished
             ' thread.
@@ -135,8 +137,8 @@ Public Class clsNoteFolder
     End Sub
     Private Sub ProcessItem(ByVal value As Outlook.NoteItem)
         '   Add or update item
+        Dim conOutlookDatabase As New System.Data.OleDb.OleDbConnection
         Try
-            Dim conOutlookDatabase As New System.Data.OleDb.OleDbConnection
             conOutlookDatabase.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
             conOutlookDatabase.Open()
             Dim tblOutlook As New DataTable
@@ -191,40 +193,42 @@ Public Class clsNoteFolder
                 LogActivity(_FullFolderPath & ": Updating item " & value.Subject)
             End If
             daOutlook.Update(tblOutlook)
-            conOutlookDatabase.Close()
 
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Failed to process item: " & ex.Message)
+        Finally
+            conOutlookDatabase.Close()
         End Try
     End Sub
     Private Sub ProcessDeleted()
         '   Checks if anything is deleted from Outlook List and if so deletes the corresponding Database record.
         Try
             ' This waits while another deletion pass holds _Busy, so only one pass at a time
-            ' touches the table.
-            Do While _Busy = True
+            ' touches the table. The flag is tested and set in one step.
+            Do While Threading.Interlocked.CompareExchange(_Busy, 1, 0) <> 0
                 Threading.Thread.Sleep(100)
             Loop
-            _Busy = True
             LogActivity(_FullFolderPath & ": Looking for deletions")
             Dim TotalDeletions As Double = 0
-            Dim Deletions As Double = DeleteBlock()
+            Dim LastID As Integer = 0
+            Dim Deletions As Double = DeleteBlock(LastID)
             TotalDeletions += Deletions
-            ' Each pass rereads the first 100 rows of this folder. The loop ends at the first pass
-            ' that deletes nothing.
-            Do While Deletions > 0
-                Deletions = DeleteBlock()
+            ' Each pass reads the next 100 rows of this folder, after the last row of the pass
+            ' before. The loop ends at the first pass that reads nothing.
+            Do While LastID > 0
+                Deletions = DeleteBlock(LastID)
                 TotalDeletions += Deletions
             Loop
             LogActivity(_FullFolderPath & ": Deletions done: " & TotalDeletions & " record(s)")
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Item delete failed: " & ex.Message)
         Finally
-            _Busy = False
+            _Busy = 0
         End Try
     End Sub
-    Private Function DeleteBlock() As Double
-        '   Delete items not in Outlook folder anymore.
+    Private Function DeleteBlock(ByRef lastID As Integer) As Double
+        '   Delete items not in Outlook folder anymore. Reads the rows after lastID, and sets lastID
+        '   to the last row ID read, or 0 when none was.
         Dim conOutlookDatabase As New System.Data.OleDb.OleDbConnection
         conOutlookDatabase.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
         conOutlookDatabase.Open()
@@ -232,11 +236,13 @@ Public Class clsNoteFolder
         Dim cmdOutlook As New OleDbCommand
         cmdOutlook.CommandType = CommandType.Text
         cmdOutlook.CommandText = "SELECT TOP 100 * FROM TblNotes " & _
-                                 "WHERE FullFolderName = ?"
+                                 "WHERE FullFolderName = ? AND ID > ? ORDER BY ID"
         cmdOutlook.Parameters.AddWithValue("@FullFolderName", _FullFolderPath)
+        cmdOutlook.Parameters.AddWithValue("@ID", lastID)
         cmdOutlook.Connection = conOutlookDatabase
         Dim daOutlook As New OleDbDataAdapter(cmdOutlook)
         daOutlook.Fill(tblOutlook)
+        lastID = If(tblOutlook.Rows.Count = 0, 0, tblOutlook.Rows(tblOutlook.Rows.Count - 1)("ID"))
         ' OleDb binds parameters by position, not name, so the Add order below must match the
         ' order of the placeholders. The source columns make each deleted row supply its own
         ' folder and EntryID.
@@ -275,7 +281,7 @@ Public Class clsNoteFolder
                     System.Threading.Thread.Sleep(1000)
                 End If
             Catch ex As Exception
-                LogActivity(_FullFolderPath & ": Item delete " & objNote.Subject & " failed : " & ex.Message)
+                LogActivity(_FullFolderPath & ": Item delete " & rw("Subject") & " failed : " & ex.Message)
             End Try
         Next
         ' Rows marked with Delete are removed here in one Update, through the DeleteCommand above.

@@ -20,7 +20,7 @@ Public Class clsTaskFolder
     Private WithEvents _Tmr As System.Timers.Timer
 
     Private _TimerNextRun As Date
-    Private _Busy As Boolean = False
+    Private _Busy As Integer = 0
 
     ''' <summary>
     ''' The watcher only becomes enabled if Enabled is set, Database and FolderID are non-empty and
@@ -96,12 +96,12 @@ Public Class clsTaskFolder
 
     ''' <summary>
     ''' Waits for any running pass before starting a new one, so at most one full synchronization
-    ''' thread exists per folder.
+    ''' thread exists per folder. The field is read once, as the worker clears it when it ends.
     ''' </summary>
     Public Sub SynchronizeFolder()
         If _Enabled = True Then
-            If _BackgroundWorker IsNot Nothing Then _BackgroundWorker.Join()
-            If _BackgroundWorker IsNot Nothing Then _BackgroundWorker.Abort()
+            _BackgroundWorker?.Join()
+            _BackgroundWorker?.Abort()
             LogActivity(_FullFolderPath & ": Synchronize task folder")
             _BackgroundWorker = New Thread(AddressOf SynchronizeFolderWorker)
             _BackgroundWorker.Priority = ThreadPriority.Lowest
@@ -147,7 +147,7 @@ Public Class clsTaskFolder
             LogActivity(_FullFolderPath & ": Synchronization done")
 
         Catch ex As Exception
-
+            LogActivity(_FullFolderPath & ": Synchronization failed: " & ex.Message)
         Finally
             _BackgroundWorker = Nothing
         End Try
@@ -159,8 +159,8 @@ Public Class clsTaskFolder
     ''' missing EntryID searches for "" and becomes an insert.
     ''' </summary>
     Private Sub ProcessItem(ByVal value As Outlook.TaskItem)
+        Dim cnx As New OleDb.OleDbConnection
         Try
-            Dim cnx As New OleDb.OleDbConnection
             cnx.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
             cnx.Open()
             Dim tbl As New DataTable
@@ -242,9 +242,10 @@ Public Class clsTaskFolder
                 LogActivity(_FullFolderPath & ": Updating item " & value.Subject)
             End If
             da.Update(tbl)
-            cnx.Close()
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Failed to process item: " & ex.Message)
+        Finally
+            cnx.Close()
         End Try
 
 
@@ -253,29 +254,33 @@ Public Class clsTaskFolder
     Private Sub ProcessDeleted()
         Try
             ' Deletion passes can be started by ItemRemove and by the full synchronization. This
-            ' flag makes a second pass wait until the first one ends.
-            While _Busy = True
+            ' flag, tested and set in one step, makes a second pass wait until the first one ends.
+            While Interlocked.CompareExchange(_Busy, 1, 0) <> 0
                 Thread.Sleep(100)
             End While
-            _Busy = True
             LogActivity(_FullFolderPath & ": Looking for deletions")
             Dim iCount As Double = 0
-            Dim iCountLast As Double = DeleteBlock()
+            Dim iLastID As Integer = 0
+            Dim iCountLast As Double = DeleteBlock(iLastID)
             iCount += iCountLast
-            ' Blocks are processed until a block deletes nothing.
-            Do While iCountLast > 0
-                iCountLast = DeleteBlock()
+            ' Blocks are processed, each after the last row of the one before, until a block
+            ' reads nothing.
+            Do While iLastID > 0
+                iCountLast = DeleteBlock(iLastID)
                 iCount += iCountLast
             Loop
             LogActivity(_FullFolderPath & ": Deletions done: " & iCount & " record(s)")
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Item delete failed: " & ex.Message)
         Finally
-            _Busy = False
+            _Busy = 0
         End Try
     End Sub
 
-    Private Function DeleteBlock() As Double
+    ''' <summary>
+    ''' Checks the rows after lastID, and sets lastID to the last row ID read, or 0 when none was.
+    ''' </summary>
+    Private Function DeleteBlock(ByRef lastID As Integer) As Double
         Dim cnx As New OleDbConnection
         cnx.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
         cnx.Open()
@@ -284,11 +289,13 @@ Public Class clsTaskFolder
         Dim cmd As New OleDbCommand
         cmd.CommandType = CommandType.Text
         ' Each block reads at most 100 rows of this folder.
-        cmd.CommandText = "SELECT TOP 100 * FROM TblTasks WHERE FullFolderName = ?"
+        cmd.CommandText = "SELECT TOP 100 * FROM TblTasks WHERE FullFolderName = ? AND ID > ? ORDER BY ID"
         cmd.Parameters.AddWithValue("@FullFolderName", If(_FullFolderPath, ""))
+        cmd.Parameters.AddWithValue("@ID", lastID)
         cmd.Connection = cnx
         Dim da As New OleDbDataAdapter(cmd)
         da.Fill(tbl)
+        lastID = If(tbl.Rows.Count = 0, 0, tbl.Rows(tbl.Rows.Count - 1)("ID"))
         ' OLE DB parameters are positional, so they must be added in the same order as the
         ' placeholders in this statement.
         Dim deletecommand As New OleDbCommand("DELETE FROM TblTasks WHERE FullFolderName = @FullFolderName AND EntryID = @EntryID", cnx)
@@ -333,7 +340,7 @@ Public Class clsTaskFolder
                     Thread.Sleep(1000)
                 End If
             Catch ex As Exception
-                LogActivity(_FullFolderPath & ": Item delete " & appt.Subject & " failed : " & ex.Message)
+                LogActivity(_FullFolderPath & ": Item delete " & row.Item("Subject") & " failed : " & ex.Message)
             End Try
         Next
 

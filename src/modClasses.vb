@@ -72,14 +72,13 @@ Public Class MailProperties
             ' lone separator is ignored, and Changed is not raised.
             If value <> "" And value <> "|" Then
                 Dim folderlist() As String = value.Split("|")
+                ' The name is looked up before the IDs are stored. If Outlook cannot resolve them,
+                ' this throws and leaves the connection as it was, with no Changed event.
+                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(folderlist(0), If(folderlist.GetUpperBound(0) >= 1, folderlist(1), _storeid)).Name
                 If folderlist.GetUpperBound(0) >= 0 Then _folderid = value.Split("|")(0)
                 ' With no separator, only the entry ID is replaced and the previous store ID
                 ' stays.
                 If folderlist.GetUpperBound(0) >= 1 Then _storeid = value.Split("|")(1)
-                ' The name is looked up after both IDs are stored. If Outlook cannot resolve them,
-                ' this throws and leaves the new IDs in place with the old name and no Changed
-                ' event.
-                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(_folderid, _storeid).Name
                 RaiseEvent Changed()
             End If
         End Set
@@ -177,19 +176,20 @@ Public Class MailProperties
         End Function
 
         Public Overrides Function EditValue(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal provider As System.IServiceProvider, ByVal value As Object) As Object
-            Dim ofd As OpenFileDialog = New OpenFileDialog
-            If Not value Is Nothing Then ofd.FileName = value.ToString()
-            ofd.Title = "Select your OutlookPoint Microsoft Access database"
-            ' Bars separate descriptions from patterns, and semicolons join several patterns into
-            ' one entry. Access files are offered first, with all files as a fallback.
-            ofd.Filter = "Microsoft Access databases|*.mdb;*.mde;*.accdb|All Files|*.*"
-            If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                Return ofd.FileName
-            Else
-                ' On cancel, the base editor hands back the value it was given, so the property
-                ' stays unchanged.
-                Return MyBase.EditValue(context, provider, value)
-            End If
+            Using ofd As OpenFileDialog = New OpenFileDialog
+                If Not value Is Nothing Then ofd.FileName = value.ToString()
+                ofd.Title = "Select your OutlookPoint Microsoft Access database"
+                ' Bars separate descriptions from patterns, and semicolons join several patterns into
+                ' one entry. Access files are offered first, with all files as a fallback.
+                ofd.Filter = "Microsoft Access databases|*.mdb;*.mde;*.accdb|All Files|*.*"
+                If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                    Return ofd.FileName
+                Else
+                    ' On cancel, the base editor hands back the value it was given, so the property
+                    ' stays unchanged.
+                    Return MyBase.EditValue(context, provider, value)
+                End If
+            End Using
         End Function
     End Class
 
@@ -289,12 +289,12 @@ Public Class TaskProperties
             ' raising Changed.
             If value <> "" And value <> "|" Then
                 Dim folderlist() As String = value.Split("|")
+                ' The name is looked up before the IDs are stored. If Outlook cannot resolve them,
+                ' this throws and leaves the connection as it was, with no Changed event.
+                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(folderlist(0), If(folderlist.GetUpperBound(0) >= 1, folderlist(1), _storeid)).Name
                 If folderlist.GetUpperBound(0) >= 0 Then _folderid = value.Split("|")(0)
                 ' With no separator, the previous store ID is kept.
                 If folderlist.GetUpperBound(0) >= 1 Then _storeid = value.Split("|")(1)
-                ' This throws if Outlook cannot resolve the IDs, after they have already been
-                ' stored, and Changed is then not raised.
-                _foldername = Globals.OutlookPoint.Application.Session.GetFolderFromID(_folderid, _storeid).Name
                 RaiseEvent Changed()
             End If
         End Set
@@ -388,17 +388,18 @@ Public Class TaskProperties
         End Function
 
         Public Overrides Function EditValue(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal provider As System.IServiceProvider, ByVal value As Object) As Object
-            Dim ofd As OpenFileDialog = New OpenFileDialog
-            ' Starts the dialog on the current path when one is set.
-            If Not value Is Nothing Then ofd.FileName = value.ToString()
-            ofd.Title = "Select your OutlookPoint Microsoft Access database"
-            ofd.Filter = "Microsoft Access databases|*.mdb;*.mde;*.accdb|All Files|*.*"
-            If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                Return ofd.FileName
-            Else
-                ' On cancel, the current value is returned unchanged.
-                Return MyBase.EditValue(context, provider, value)
-            End If
+            Using ofd As OpenFileDialog = New OpenFileDialog
+                ' Starts the dialog on the current path when one is set.
+                If Not value Is Nothing Then ofd.FileName = value.ToString()
+                ofd.Title = "Select your OutlookPoint Microsoft Access database"
+                ofd.Filter = "Microsoft Access databases|*.mdb;*.mde;*.accdb|All Files|*.*"
+                If ofd.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                    Return ofd.FileName
+                Else
+                    ' On cancel, the current value is returned unchanged.
+                    Return MyBase.EditValue(context, provider, value)
+                End If
+            End Using
         End Function
     End Class
 

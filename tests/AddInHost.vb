@@ -131,17 +131,21 @@ Public Module TestData
     End Function
 
     ''' <summary>
-    ''' A row whose item is gone from the folder.
+    ''' Rows of the folder for the item with this EntryID; "GONE" names no item, so its rows are
+    ''' stale. A calendar row also takes a Start.
     ''' </summary>
-    Public Sub AddStaleRow(database As String, table As String, folderPath As String)
+    Public Sub AddRows(database As String, table As String, folderPath As String, entryID As String, Optional count As Integer = 1, Optional start As Object = Nothing)
         Using connection As New SqliteConnection("Data Source=" & database)
             connection.Open()
-            Using command As SqliteCommand = connection.CreateCommand()
-                command.CommandText = "INSERT INTO " & table & " (FullFolderName, EntryID) VALUES (?, ?)"
-                command.Parameters.Add(New SqliteParameter With {.Value = folderPath})
-                command.Parameters.Add(New SqliteParameter With {.Value = "GONE"})
-                command.ExecuteNonQuery()
-            End Using
+            For i As Integer = 1 To count
+                Using command As SqliteCommand = connection.CreateCommand()
+                    command.CommandText = "INSERT INTO " & table & " (FullFolderName, EntryID" & If(start Is Nothing, ") VALUES (?, ?)", ", Start) VALUES (?, ?, ?)")
+                    command.Parameters.Add(New SqliteParameter With {.Value = folderPath})
+                    command.Parameters.Add(New SqliteParameter With {.Value = entryID})
+                    If start IsNot Nothing Then command.Parameters.Add(New SqliteParameter With {.Value = start})
+                    command.ExecuteNonQuery()
+                End Using
+            Next
         End Using
     End Sub
 

@@ -16,7 +16,7 @@ Partial Public Class AddInTests
                                                  m.Subject = "mail just too old"
                                                  m.ReceivedTime = Today.AddDays(-10).AddMinutes(-1)
                                              End Sub)
-        AddStaleRow(database, "TblMail", "Mailbox\Inbox")
+        AddRows(database, "TblMail", "Mailbox\Inbox", "GONE")
         Dim connection As MailProperties = EnabledConnection(Of MailProperties)("Inbox", database)
         connection.DaysBack = 10
         Dim mail As New clsMailFolder(connection)
@@ -47,7 +47,7 @@ Partial Public Class AddInTests
                                                             a.Start = Today.AddDays(5).AddMinutes(1)
                                                             a.End = Today.AddDays(5).AddHours(1)
                                                         End Sub)
-        AddStaleRow(database, "TblCalendar", "Mailbox\Calendar")
+        AddRows(database, "TblCalendar", "Mailbox\Calendar", "GONE", 1, Today)
         Dim connection As CalendarProperties = EnabledConnection(Of CalendarProperties)("Calendar", database)
         connection.DaysBack = 5
         connection.DaysForward = 5
@@ -70,7 +70,7 @@ Partial Public Class AddInTests
                                                         c.LastName = "Lovelace"
                                                         c.CompanyName = New String("c"c, 300)
                                                     End Sub)
-        AddStaleRow(database, "TblContacts", "Mailbox\Contacts")
+        AddRows(database, "TblContacts", "Mailbox\Contacts", "GONE")
         Dim contacts As New clsContactFolder(EnabledConnection(Of ContactProperties)("Contacts", database))
 
         contacts.SynchronizeFolder()
@@ -93,7 +93,7 @@ Partial Public Class AddInTests
                                                   t.Subject = "task started long ago"
                                                   t.StartDate = Today.AddDays(-20)
                                               End Sub)
-        AddStaleRow(database, "TblTasks", "Mailbox\Tasks")
+        AddRows(database, "TblTasks", "Mailbox\Tasks", "GONE")
         Dim connection As TaskProperties = EnabledConnection(Of TaskProperties)("Tasks", database)
         connection.DaysBack = 10
         Dim tasks As New clsTaskFolder(connection)
@@ -109,7 +109,7 @@ Partial Public Class AddInTests
     Public Sub Notes_FullPassWritesNotesAndDeletesGoneRows()
         Dim database As String = NewDatabase()
         AddItem(Of Outlook.NoteItem)("Notes", Sub(n) n.Subject = "a note")
-        AddStaleRow(database, "TblNotes", "Mailbox\Notes")
+        AddRows(database, "TblNotes", "Mailbox\Notes", "GONE")
         Dim notes As New clsNoteFolder(EnabledConnection(Of NoteProperties)("Notes", database))
 
         notes.SynchronizeFolder()
@@ -138,7 +138,7 @@ Partial Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub RecurringAppointment_KeepsOneRowPerOccurrenceAcrossPasses()
+    Public Sub RecurringAppointment_KeepsOneRowPerOccurrenceAcrossPassesAndDeletesGoneOccurrences()
         Dim database As String = NewDatabase()
         Dim series As Outlook.AppointmentItem = AddItem(Of Outlook.AppointmentItem)("Calendar", Sub(a)
                                                                                                    a.Subject = "daily standup"
@@ -157,7 +157,52 @@ Partial Public Class AddInTests
 
         Assert.Equal(16, standups().Length)
         Assert.Equal(16, standups().Select(Function(r) r("Start")).Distinct().Count())
+
+        ' The series now ends after 14 occurrences: the rows of the last two go, one by one.
+        series.RecurrenceOccurrences = 14
+        series.Save()
+        calendar = New clsCalendarFolder(EnabledConnection(Of CalendarProperties)("Calendar", database))
+        calendar.SynchronizeFolder()
+        AddInHost.WaitFor(Function() standups().Length = 14)
+        calendar.Stop()
+        Assert.Equal(Today.AddDays(12).AddHours(9), standups().Max(Function(r) CDate(r("Start"))))
         series.Delete()
+    End Sub
+
+    <Fact>
+    Public Sub DeletionPass_ReachesStaleRowsPastAHundredRowsThatStay()
+        Dim kept As Object() = {AddItem(Of Outlook.MailItem)("Inbox", Sub(m) m.Subject = "kept"),
+                                AddItem(Of Outlook.AppointmentItem)("Calendar", Sub(a)
+                                                                                     a.Start = Today.AddHours(9)
+                                                                                     a.End = Today.AddHours(10)
+                                                                                 End Sub),
+                                AddItem(Of Outlook.ContactItem)("Contacts", Sub(c) c.FirstName = "Kept"), AddItem(Of Outlook.TaskItem)("Tasks", Sub(t) t.Subject = "kept"),
+                                AddItem(Of Outlook.NoteItem)("Notes", Sub(n) n.Subject = "kept")}
+        Dim folders As String() = {"Inbox", "Calendar", "Contacts", "Tasks", "Notes"}
+        Dim tables As String() = {"TblMail", "TblCalendar", "TblContacts", "TblTasks", "TblNotes"}
+        Dim connections As Func(Of String, Object)() = {Function(d) EnabledConnection(Of MailProperties)("Inbox", d), Function(d) EnabledConnection(Of CalendarProperties)("Calendar", d),
+                                                        Function(d) EnabledConnection(Of ContactProperties)("Contacts", d), Function(d) EnabledConnection(Of TaskProperties)("Tasks", d),
+                                                        Function(d) EnabledConnection(Of NoteProperties)("Notes", d)}
+        Try
+            For i As Integer = 0 To 4
+                Dim database As String = NewDatabase()
+                Dim table As String = tables(i)
+                Dim keptID As String = kept(i).EntryID
+                AddRows(database, table, "Mailbox\" & folders(i), keptID, 100)
+                AddRows(database, table, "Mailbox\" & folders(i), "GONE", 1, If(i = 1, CObj(Today), Nothing))
+                Dim processor As Object = TestData.Processor(connections(i)(database))
+
+                processor.SynchronizeFolder()
+                AddInHost.WaitFor(Function() Not Rows(database, table).Any(Function(r) r("EntryID") = "GONE"))
+                processor.Stop()
+
+                Assert.Equal(100, Rows(database, table).Count(Function(r) r("EntryID") = keptID))
+            Next
+        Finally
+            For Each item As Object In kept
+                item.Delete()
+            Next
+        End Try
     End Sub
 
     <Fact>
@@ -175,14 +220,17 @@ Partial Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub FolderSetter_IgnoresEmptyValueAndLoneSeparator()
+    Public Sub FolderSetter_IgnoresEmptyValueAndLoneSeparatorAndKeepsIDsOfAnUnknownFolder()
         For Each connection As Object In {EnabledConnection(Of MailProperties)("Inbox", ""), EnabledConnection(Of CalendarProperties)("Calendar", ""),
                                           EnabledConnection(Of ContactProperties)("Contacts", ""), EnabledConnection(Of TaskProperties)("Tasks", ""),
                                           EnabledConnection(Of NoteProperties)("Notes", "")}
             Dim folderID As String = connection.FolderID
+            Dim storeID As String = connection.StoreID
             connection.Folder = ""
             connection.Folder = "|"
+            Assert.ThrowsAny(Of Exception)(Sub() connection.Folder = "Inbox|Mailbox")
             Assert.Equal(folderID, connection.FolderID)
+            Assert.Equal(storeID, connection.StoreID)
             Assert.NotEqual("", connection.StoreID)
         Next
     End Sub
