@@ -140,8 +140,8 @@ Public NotInheritable Class OutlookPoint
         Try
             Dim fSettings As New frmSettings
             Dim tSettings As DataTable = _dsConfig.Tables("FolderSettings")
-            ' frmSettings must provide five top nodes in this order: mail, calendar, contact,
-            ' task, note. Rows are placed by these fixed indexes.
+            ' frmSettings must provide five top nodes in the order of ItemTypes, which places the
+            ' rows.
             For Each rowConfig As DataRow In tSettings.Rows
                 Select Case rowConfig.Item("Type")
                     Case Outlook.OlItemType.olMailItem
@@ -156,7 +156,7 @@ Public NotInheritable Class OutlookPoint
                         propMail.DaysBack = rowConfig.Item("DaysBack")
                         Dim nodePropMail As New System.Windows.Forms.TreeNode(propMail.Name)
                         nodePropMail.Tag = propMail
-                        fSettings.TreeView1.Nodes(0).Nodes.Add(nodePropMail)
+                        fSettings.TreeView1.Nodes(ItemTypes.Mail).Nodes.Add(nodePropMail)
                     Case Outlook.OlItemType.olAppointmentItem
                         Dim propCalendar As New CalendarProperties
                         PPLib.Logging.LogMessageToFile("Settings olAppointmentItem *" & rowConfig.Item("Name") & "*" & rowConfig.Item("FolderID") & "*" & rowConfig.Item("DataBase") & "*" & rowConfig.Item("DaysBack") & "*" & "*" & rowConfig.Item("DaysForward"))
@@ -168,7 +168,7 @@ Public NotInheritable Class OutlookPoint
                         propCalendar.DaysForward = rowConfig.Item("DaysForward")
                         Dim nodePropCalendar As New System.Windows.Forms.TreeNode(propCalendar.Name)
                         nodePropCalendar.Tag = propCalendar
-                        fSettings.TreeView1.Nodes(1).Nodes.Add(nodePropCalendar)
+                        fSettings.TreeView1.Nodes(ItemTypes.Calendar).Nodes.Add(nodePropCalendar)
                     Case Outlook.OlItemType.olContactItem
                         Dim propContact As New ContactProperties
                         PPLib.Logging.LogMessageToFile("Settings olContactItem *" & rowConfig.Item("Name") & "*" & rowConfig.Item("FolderID") & "*")
@@ -178,7 +178,7 @@ Public NotInheritable Class OutlookPoint
                         propContact.Database = rowConfig.Item("DataBase") & ""
                         Dim nodePropContact As New System.Windows.Forms.TreeNode(propContact.Name)
                         nodePropContact.Tag = propContact
-                        fSettings.TreeView1.Nodes(2).Nodes.Add(nodePropContact)
+                        fSettings.TreeView1.Nodes(ItemTypes.Contacts).Nodes.Add(nodePropContact)
                     Case Outlook.OlItemType.olTaskItem
                         Dim propTask As New TaskProperties
                         PPLib.Logging.LogMessageToFile("Settings olTaskItem *" & rowConfig.Item("Name") & "*" & rowConfig.Item("FolderID") & "*" & rowConfig.Item("DataBase") & "*" & rowConfig.Item("DaysBack") & "*")
@@ -189,7 +189,7 @@ Public NotInheritable Class OutlookPoint
                         propTask.DaysBack = rowConfig.Item("DaysBack")
                         Dim nodePropTask As New System.Windows.Forms.TreeNode(propTask.Name)
                         nodePropTask.Tag = propTask
-                        fSettings.TreeView1.Nodes(3).Nodes.Add(nodePropTask)
+                        fSettings.TreeView1.Nodes(ItemTypes.Tasks).Nodes.Add(nodePropTask)
                     Case Outlook.OlItemType.olNoteItem
                         Dim propNote As New NoteProperties
                         PPLib.Logging.LogMessageToFile("Settings olNoteItem *" & rowConfig.Item("Name") & "*" & rowConfig.Item("FolderID") & "*" & rowConfig.Item("DataBase") & "*")
@@ -199,7 +199,7 @@ Public NotInheritable Class OutlookPoint
                         propNote.Database = rowConfig.Item("DataBase") & ""
                         Dim nodePropNote As New System.Windows.Forms.TreeNode(propNote.Name)
                         nodePropNote.Tag = propNote
-                        fSettings.TreeView1.Nodes(4).Nodes.Add(nodePropNote)
+                        fSettings.TreeView1.Nodes(ItemTypes.Notes).Nodes.Add(nodePropNote)
                 End Select
             Next
             tSettings = Nothing

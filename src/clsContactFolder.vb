@@ -527,7 +527,7 @@ Public Class clsContactFolder
                 _TimerNextRun = _TimerNextRun.AddSeconds(-_TimerNextRun.Second)
                 ' The next run is 24 hours after the top of the current hour, so a run starting at
                 ' 15:00:05 schedules the next one for 15:00 the following day.
-                _TimerNextRun = _TimerNextRun.AddMinutes(24 * 60)
+                _TimerNextRun = _TimerNextRun.AddMinutes(ccTimerSyncBackground)
                 LogActivity(_FullFolderPath & ": Next timer at " & _TimerNextRun.ToString)
                 ResetTimer(_Tmr)
             End If

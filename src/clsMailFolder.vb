@@ -486,7 +486,7 @@ Public Class clsMailFolder
                 ' 03:12:40 schedules the next one for 03:00 the following day.
                 _TimerNextRun = _TimerNextRun.AddMinutes(_TimerNextRun.Minute * -1)
                 _TimerNextRun = _TimerNextRun.AddSeconds(_TimerNextRun.Second * -1)
-                _TimerNextRun = _TimerNextRun.AddMinutes(24 * 60)
+                _TimerNextRun = _TimerNextRun.AddMinutes(ccTimerSyncBackground)
 
                 LogActivity(_FullFolderPath & ": Next timer at " & _TimerNextRun.ToString)
 

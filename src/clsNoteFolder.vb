@@ -343,7 +343,7 @@ Public Class clsNoteFolder
                 _TimerNextRun = Now()
                 _TimerNextRun = _TimerNextRun.AddMinutes(-_TimerNextRun.Minute)
                 _TimerNextRun = _TimerNextRun.AddSeconds(-_TimerNextRun.Second)
-                _TimerNextRun = _TimerNextRun.AddMinutes(1440)
+                _TimerNextRun = _TimerNextRun.AddMinutes(ccTimerSyncBackground)
                 LogActivity(_FullFolderPath & ": Next timer at " & _TimerNextRun.ToString)
                 ResetTimer(_Tmr)
             End If

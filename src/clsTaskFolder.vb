@@ -409,7 +409,7 @@ Public Class clsTaskFolder
                 ' sets the next one to 15:00 the next day.
                 _TimerNextRun = _TimerNextRun.AddMinutes(-_TimerNextRun.Minute)
                 _TimerNextRun = _TimerNextRun.AddSeconds(-_TimerNextRun.Second)
-                _TimerNextRun = _TimerNextRun.AddMinutes(60 * 24)
+                _TimerNextRun = _TimerNextRun.AddMinutes(ccTimerSyncBackground)
                 LogActivity(_FullFolderPath & ": Next timer at " & _TimerNextRun.ToString)
                 ResetTimer(_Tmr)
             End If
