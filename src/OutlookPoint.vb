@@ -427,8 +427,8 @@ Public NotInheritable Class OutlookPoint
             ' processors stopped.
             If PPLib.Licensing.IsLicensed Or PPLib.Licensing.IsDemo Then
                 PPLib.Logging.LogMessageToFile("SynchronizeFolders")
-                Dim TF As DataTable = _dsConfig.Tables("FolderSettings")
-                For Each rowEvent As DataRow In TF.Rows
+                Dim tSettings As DataTable = _dsConfig.Tables("FolderSettings")
+                For Each rowEvent As DataRow In tSettings.Rows
                     ' Type holds an OlItemType value as an integer; rows with any other value are
                     ' skipped.
                     Select Case rowEvent.Item("Type")
@@ -532,7 +532,7 @@ Public NotInheritable Class OutlookPoint
                             End Try
                     End Select
                 Next
-                TF = Nothing
+                tSettings = Nothing
             End If
         Catch ex As Exception
             LogActivity("Synchronize all folders failed: " & ex.Message)

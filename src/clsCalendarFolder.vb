@@ -298,7 +298,7 @@ Public Class clsCalendarFolder
     ''' Checks the rows after lastID, and sets lastID to the last row ID read, or 0 when none was.
     ''' </summary>
     Private Function DeleteBlock(ByRef lastID As Integer) As Double
-        Dim x As Double = 0
+        Dim ndeleted As Double = 0
         Dim conn As New OleDb.OleDbConnection
         conn.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & _Properties.Database & ";"
         conn.Open()
@@ -379,10 +379,10 @@ Public Class clsCalendarFolder
                     End If
                 Next
                 If Not blnFound Then
-                    LogActivity(_FullFolderPath & ": Deleting entry " & r("Subject") & " " & "[" & x + 1 & "/" & tblCalendar.Rows.Count & "]")
+                    LogActivity(_FullFolderPath & ": Deleting entry " & r("Subject") & " " & "[" & ndeleted + 1 & "/" & tblCalendar.Rows.Count & "]")
                     ' This only marks the row. The DELETE is sent by the Update below.
                     r.Delete()
-                    x += 1
+                    ndeleted += 1
                     ' Each deletion waits one second, so a block of 100 deletions takes at least
                     ' 100 seconds.
                     Thread.Sleep(1000)
@@ -395,7 +395,7 @@ Public Class clsCalendarFolder
         sqlAdapter.Update(tblCalendar)
         conn.Close()
         ' The number of rows marked for deletion in this block. Zero ends the ProcessDeleted loop.
-        Return x
+        Return ndeleted
     End Function
     Private Sub _Items_ItemAdd(Item As Object) Handles _Items.ItemAdd
         ' Process new item

@@ -151,12 +151,12 @@ Public Class clsContactFolder
             LogActivity(_FullFolderPath &
                         ": Database = " & _Properties.Database)
 
-            Dim lowerItems As Items = _mapifolder.Items
+            Dim items As Items = _mapifolder.Items
 
-            lowerItems.Sort("FullName")
+            items.Sort("FullName")
 
             'Find all newer items and clean-up deleted items
-            Dim itm As Object = lowerItems.Find("[CreationTime] >= '" & #1/1/1900# & "'")
+            Dim itm As Object = items.Find("[CreationTime] >= '" & #1/1/1900# & "'")
             Do Until itm Is Nothing
                 ' Only contacts are synced; other item classes in the folder, such as distribution
                 ' lists, are skipped.
@@ -171,7 +171,7 @@ Public Class clsContactFolder
                         LogActivity(_FullFolderPath & ": Synchronize folder item " & cIt.FullName & "failed: " & ex.Message)
                     End Try
                 End If
-                itm = lowerItems.FindNext
+                itm = items.FindNext
             Loop
 
             ' Deleted rows are removed only after all current contacts have been written.

@@ -156,9 +156,9 @@ Public Class clsMailFolder
 
             ' With DaysBack = 30, the cutoff is midnight 30 days before today, matching the window
             ' used by the event handlers.
-            Dim TmrCutOff As Date = DateAndTime.Today.AddDays(-_Properties.DaysBack)
+            Dim CutOff As Date = DateAndTime.Today.AddDays(-_Properties.DaysBack)
 
-            obj = Items.Find("[ReceivedTime] >= '" & TmrCutOff.ToShortDateString.ToString & "'")
+            obj = Items.Find("[ReceivedTime] >= '" & CutOff.ToShortDateString.ToString & "'")
             Do Until obj Is Nothing
                 ' Folders can hold non-mail items; only olMail items are mirrored.
                 If (obj.Class = Outlook.OlObjectClass.olMail) Then
@@ -365,7 +365,7 @@ Public Class clsMailFolder
         Dim mailItem As Outlook.MailItem
         Dim ndeleted As Double = 0
 
-        Dim TmrCutOff As Date = DateAndTime.Today.AddDays(-_Properties.DaysBack)
+        Dim CutOff As Date = DateAndTime.Today.AddDays(-_Properties.DaysBack)
 
         LogActivity(_FullFolderPath & ": Scanning " & dtMail.Rows.Count & " row(s).")
         For Each dr As DataRow In dtMail.Rows
@@ -375,7 +375,7 @@ Public Class clsMailFolder
                 ' The folder is searched again from its start for every row, within the same
                 ' DaysBack window. Rows whose mail is older than the window are therefore treated
                 ' as gone and deleted.
-                obj = Items.Find("[ReceivedTime] >= '" & TmrCutOff.ToShortDateString.ToString & "'")
+                obj = Items.Find("[ReceivedTime] >= '" & CutOff.ToShortDateString.ToString & "'")
                 Do Until obj Is Nothing ' Find IN Outlook the EntryID of the row that is being currently queried
                     If (obj.Class = Outlook.OlObjectClass.olMail) Then
                         mailItem = obj

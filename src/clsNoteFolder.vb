@@ -165,15 +165,15 @@ Public Class clsNoteFolder
             With value
                 ' The schema supplies each column's MaxLength. Text values are cut to that length,
                 ' and & "" turns Nothing into an empty string before the cut.
-                Dim tmp As DataTable = daOutlook.FillSchema(tblOutlook, SchemaType.Source)
+                Dim schema As DataTable = daOutlook.FillSchema(tblOutlook, SchemaType.Source)
                 '   Store values in database
-                row.Item("FullFolderName") = Left(_FullFolderPath & "", tmp.Columns("FullFolderName").MaxLength)
-                row.Item("FolderName") = Left(_mapifolder.Name & "", tmp.Columns("FolderName").MaxLength)
+                row.Item("FullFolderName") = Left(_FullFolderPath & "", schema.Columns("FullFolderName").MaxLength)
+                row.Item("FolderName") = Left(_mapifolder.Name & "", schema.Columns("FolderName").MaxLength)
                 row.Item("EntryID") = .EntryID
                 '   Body
                 row.Item("Body") = .Body
                 '   Categories
-                row.Item("Categories") = Left(.Categories & "", tmp.Columns("Categories").MaxLength)
+                row.Item("Categories") = Left(.Categories & "", schema.Columns("Categories").MaxLength)
                 '   CreationTime
                 row.Item("CreationTime") = IIf(.CreationTime = #1/1/4501#, DBNull.Value, .CreationTime)
                 '   DownloadState
@@ -183,7 +183,7 @@ Public Class clsNoteFolder
                 '   Saved
                 row.Item("Saved") = .Saved
                 '   Subject
-                row.Item("Subject") = Left(.Subject & "", tmp.Columns("Subject").MaxLength)
+                row.Item("Subject") = Left(.Subject & "", schema.Columns("Subject").MaxLength)
             End With
             '   Update database with added or changed record
             If row.RowState = DataRowState.Detached Then
@@ -256,7 +256,7 @@ Public Class clsNoteFolder
         itms = _mapifolder.Items
         Dim objItem As Object
         Dim objNote As Outlook.NoteItem
-        Dim tmpCount As Double = 0
+        Dim ndeleted As Double = 0
         LogActivity(_FullFolderPath & ": Scanning " & tblOutlook.Rows.Count & " row(s).")
         For Each rw As DataRow In tblOutlook.Rows
             Try
@@ -275,9 +275,9 @@ Public Class clsNoteFolder
                     objItem = itms.FindNext()
                 Loop
                 If boolFound = False Then
-                    LogActivity(_FullFolderPath & ": Deleting entry " & rw("subject") & " " & "[" & (tmpCount + 1) & "/" & tblOutlook.Rows.Count & "]")
+                    LogActivity(_FullFolderPath & ": Deleting entry " & rw("subject") & " " & "[" & (ndeleted + 1) & "/" & tblOutlook.Rows.Count & "]")
                     rw.Delete()
-                    tmpCount += 1
+                    ndeleted += 1
                     System.Threading.Thread.Sleep(1000)
                 End If
             Catch ex As Exception
@@ -287,7 +287,7 @@ Public Class clsNoteFolder
         ' Rows marked with Delete are removed here in one Update, through the DeleteCommand above.
         daOutlook.Update(tblOutlook)
         conOutlookDatabase.Close()
-        Return (tmpCount)
+        Return (ndeleted)
     End Function
     Private Sub _Items_ItemAdd(ByVal Item As Object) Handles _Items.ItemAdd
         '   Process the newly added message
@@ -320,11 +320,11 @@ Public Class clsNoteFolder
         Try
             LogActivity(_FullFolderPath & ": Item deleted")
             ' ItemRemove does not say which item went, so the whole table is checked again. This
-            ' local thread shadows the field, so Stop and SynchronizeFolder never wait on it.
-            Dim _BackgroundWorker As New Threading.Thread(New Threading.ThreadStart(AddressOf Me.ProcessDeleted))
-            _BackgroundWorker.Priority = Threading.ThreadPriority.Lowest
-            _BackgroundWorker.IsBackground = True
-            _BackgroundWorker.Start()
+            ' thread is not kept in _BackgroundWorker, so Stop and SynchronizeFolder never wait on it.
+            Dim deleteworker As New Threading.Thread(New Threading.ThreadStart(AddressOf Me.ProcessDeleted))
+            deleteworker.Priority = Threading.ThreadPriority.Lowest
+            deleteworker.IsBackground = True
+            deleteworker.Start()
         Catch ex As Exception
             LogActivity(_FullFolderPath & ": Item remove failed: " & ex.Message)
         End Try

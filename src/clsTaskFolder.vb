@@ -129,14 +129,14 @@ Public Class clsTaskFolder
                 ' The folder can hold items other than tasks; only TaskItem objects go to the
                 ' table.
                 If item.class = Outlook.OlObjectClass.olTask Then
-                    Dim appt As Outlook.TaskItem
+                    Dim taskItem As Outlook.TaskItem
                     Try
-                        appt = item
-                        Dim id As String = appt.EntryID
-                        id = CType(Globals.OutlookPoint.Application.Session.GetItemFromID(appt.EntryID), Outlook.TaskItem).EntryID
-                        ProcessItem(appt)
+                        taskItem = item
+                        Dim id As String = taskItem.EntryID
+                        id = CType(Globals.OutlookPoint.Application.Session.GetItemFromID(taskItem.EntryID), Outlook.TaskItem).EntryID
+                        ProcessItem(taskItem)
                     Catch ex As Exception
-                        LogActivity(_FullFolderPath & ": Synchronize folder item " & appt.Subject & "failed: " & ex.Message)
+                        LogActivity(_FullFolderPath & ": Synchronize folder item " & taskItem.Subject & "failed: " & ex.Message)
                     End Try
                 End If
                 item = objitems.FindNext()
@@ -309,7 +309,7 @@ Public Class clsTaskFolder
         Dim objitems As Outlook.Items = _mapifolder.Items
 
         Dim item As Object
-        Dim appt As Outlook.TaskItem
+        Dim taskItem As Outlook.TaskItem
         Dim iCount As Double = 0
         Dim dtStartDate As Date = Today.AddDays(-_Properties.DaysBack)
 
@@ -323,8 +323,8 @@ Public Class clsTaskFolder
                 item = objitems.Find("[StartDate] >= '" & dtStartDate.ToShortDateString.ToString & "' or [StartDate] = ''")
                 Do While item IsNot Nothing
                     If item.class = Outlook.OlObjectClass.olTask Then
-                        appt = item
-                        If row.Item("Entryid") = appt.EntryID Then
+                        taskItem = item
+                        If row.Item("Entryid") = taskItem.EntryID Then
                             blnFound = True
                             Exit Do
                         End If
@@ -354,26 +354,26 @@ Public Class clsTaskFolder
 
     Private Sub _Items_ItemAdd(ByVal Item As Object) Handles _Items.ItemAdd
         If Item.class = Outlook.OlObjectClass.olTask Then
-            Dim appt As Outlook.TaskItem
+            Dim taskItem As Outlook.TaskItem
             Try
-                appt = Item
-                LogActivity(_FullFolderPath & ": Item added " & If(appt.Subject, ""))
-                ProcessItem(appt)
+                taskItem = Item
+                LogActivity(_FullFolderPath & ": Item added " & If(taskItem.Subject, ""))
+                ProcessItem(taskItem)
             Catch ex As Exception
-                LogActivity(_FullFolderPath & ": Adding item " & appt.Subject & " failed: " & ex.Message)
+                LogActivity(_FullFolderPath & ": Adding item " & taskItem.Subject & " failed: " & ex.Message)
             End Try
         End If
     End Sub
 
     Private Sub _Items_ItemChange(ByVal Item As Object) Handles _Items.ItemChange
         If Item.class = Outlook.OlObjectClass.olTask Then
-            Dim appt As Outlook.TaskItem
+            Dim taskItem As Outlook.TaskItem
             Try
-                appt = Item
-                LogActivity(_FullFolderPath & ": Item changed " & If(appt.Subject, ""))
-                ProcessItem(appt)
+                taskItem = Item
+                LogActivity(_FullFolderPath & ": Item changed " & If(taskItem.Subject, ""))
+                ProcessItem(taskItem)
             Catch ex As Exception
-                LogActivity(_FullFolderPath & ": Adding change " & appt.Subject & " failed: " & ex.Message)
+                LogActivity(_FullFolderPath & ": Adding change " & taskItem.Subject & " failed: " & ex.Message)
             End Try
         End If
     End Sub
