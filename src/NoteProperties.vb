@@ -136,8 +136,6 @@ Public Class NoteProperties
     Friend Class FilteredFileNameEditor
         Inherits System.Drawing.Design.UITypeEditor
 
-        Private ofd As OpenFileDialog
-
         Public Overrides Function GetEditStyle(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.Drawing.Design.UITypeEditorEditStyle
             Return Drawing.Design.UITypeEditorEditStyle.Modal
         End Function

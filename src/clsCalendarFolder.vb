@@ -353,20 +353,13 @@ Public Class clsCalendarFolder
         Next
 
 
-        Dim s As String
         For Each r As DataRow In tblCalendar.Rows
             Try
                 Dim blnFound As Boolean = False
-                s = "Looking for " & r("Subject")
-                PPLib.Logging.LogMessageToFile(s)
+                PPLib.Logging.LogMessageToFile("Looking for " & r("Subject"))
                 For Each k In lst
                     Dim stp As Date = k.Start
                     Dim sep As Date = k.End
-                    Dim eid As String = k.EntryID
-                    eid = k.EntryID
-                    Dim subj As String = k.Subject
-                    stp.ToString()
-                    sep.ToString()
                     ' A row is kept if an in-window appointment has its EntryID and, for an
                     ' occurrence of a series, its Start, as ProcessItem keys the rows.
                     If k.EntryID = r("EntryID") AndAlso (Not k.IsRecurring OrElse r("Start") = stp) Then

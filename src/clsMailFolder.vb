@@ -158,15 +158,13 @@ Public Class clsMailFolder
             ' used by the event handlers.
             Dim CutOff As Date = DateAndTime.Today.AddDays(-_Properties.DaysBack)
 
-            obj = Items.Find("[ReceivedTime] >= '" & CutOff.ToShortDateString.ToString & "'")
+            obj = Items.Find("[ReceivedTime] >= '" & CutOff.ToShortDateString & "'")
             Do Until obj Is Nothing
                 ' Folders can hold non-mail items; only olMail items are mirrored.
                 If (obj.Class = Outlook.OlObjectClass.olMail) Then
                     Try
                         mailItem = obj
-                        Dim mailItem2 As Outlook.MailItem = _
-                            Globals.OutlookPoint.Application.Session.GetItemFromID(CStr(mailItem.EntryID))
-                        Dim eid As String = mailItem2.EntryID
+                        Dim eid As String = CType(Globals.OutlookPoint.Application.Session.GetItemFromID(mailItem.EntryID), Outlook.MailItem).EntryID
                         ProcessItem(mailItem)
                     Catch ex As Exception
                         LogActivity(_FullFolderPath & ": Synchronize folder item " & mailItem.Subject & "failed: " & ex.Message)
@@ -375,7 +373,7 @@ Public Class clsMailFolder
                 ' The folder is searched again from its start for every row, within the same
                 ' DaysBack window. Rows whose mail is older than the window are therefore treated
                 ' as gone and deleted.
-                obj = Items.Find("[ReceivedTime] >= '" & CutOff.ToShortDateString.ToString & "'")
+                obj = Items.Find("[ReceivedTime] >= '" & CutOff.ToShortDateString & "'")
                 Do Until obj Is Nothing ' Find IN Outlook the EntryID of the row that is being currently queried
                     If (obj.Class = Outlook.OlObjectClass.olMail) Then
                         mailItem = obj

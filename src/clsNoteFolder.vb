@@ -115,8 +115,7 @@ Public Class clsNoteFolder
                 If objItem.class = Outlook.OlObjectClass.olNote Then
                     Try
                         objNote = objItem
-                        Dim Item As Outlook.NoteItem = Globals.OutlookPoint.Application.Session.GetItemFromID(objNote.EntryID)
-                        Dim id As String = Item.EntryID
+                        Dim id As String = CType(Globals.OutlookPoint.Application.Session.GetItemFromID(objNote.EntryID), Outlook.NoteItem).EntryID
                         ProcessItem(objNote)
                     Catch ex As Exception
                         LogActivity(_FullFolderPath & ": Synchronize folder item " & objNote.Subject & "failed: " & ex.Message)
@@ -287,7 +286,7 @@ Public Class clsNoteFolder
         ' Rows marked with Delete are removed here in one Update, through the DeleteCommand above.
         daOutlook.Update(tblOutlook)
         conOutlookDatabase.Close()
-        Return (ndeleted)
+        Return ndeleted
     End Function
     Private Sub _Items_ItemAdd(ByVal Item As Object) Handles _Items.ItemAdd
         '   Process the newly added message

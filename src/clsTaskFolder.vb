@@ -124,7 +124,7 @@ Public Class clsTaskFolder
             objitems.Sort("Subject")
             ' Only tasks that start on or after DaysBack days ago, or have no start date, are
             ' synchronized. With DaysBack = 30, a task that started 31 days ago is skipped.
-            Dim item = objitems.Find("[StartDate] >= '" & dtStartDate.ToShortDateString.ToString & "' or [StartDate] = ''")
+            Dim item = objitems.Find("[StartDate] >= '" & dtStartDate.ToShortDateString & "' or [StartDate] = ''")
             Do While item IsNot Nothing
                 ' The folder can hold items other than tasks; only TaskItem objects go to the
                 ' table.
@@ -132,8 +132,7 @@ Public Class clsTaskFolder
                     Dim taskItem As Outlook.TaskItem
                     Try
                         taskItem = item
-                        Dim id As String = taskItem.EntryID
-                        id = CType(Globals.OutlookPoint.Application.Session.GetItemFromID(taskItem.EntryID), Outlook.TaskItem).EntryID
+                        Dim id As String = CType(Globals.OutlookPoint.Application.Session.GetItemFromID(taskItem.EntryID), Outlook.TaskItem).EntryID
                         ProcessItem(taskItem)
                     Catch ex As Exception
                         LogActivity(_FullFolderPath & ": Synchronize folder item " & taskItem.Subject & "failed: " & ex.Message)
@@ -320,7 +319,7 @@ Public Class clsTaskFolder
                 ' The search restarts for every row and uses the same filter as the full
                 ' synchronization. A row whose task lies outside the DaysBack window therefore
                 ' counts as missing and is deleted.
-                item = objitems.Find("[StartDate] >= '" & dtStartDate.ToShortDateString.ToString & "' or [StartDate] = ''")
+                item = objitems.Find("[StartDate] >= '" & dtStartDate.ToShortDateString & "' or [StartDate] = ''")
                 Do While item IsNot Nothing
                     If item.class = Outlook.OlObjectClass.olTask Then
                         taskItem = item

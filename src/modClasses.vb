@@ -169,8 +169,6 @@ Public Class MailProperties
     Friend Class FilteredFileNameEditor
         Inherits System.Drawing.Design.UITypeEditor
 
-        Private ofd As OpenFileDialog
-
         Public Overrides Function GetEditStyle(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.Drawing.Design.UITypeEditorEditStyle
             Return Drawing.Design.UITypeEditorEditStyle.Modal
         End Function
@@ -380,8 +378,6 @@ Public Class TaskProperties
 
     Friend Class FilteredFileNameEditor
         Inherits System.Drawing.Design.UITypeEditor
-
-        Private ofd As OpenFileDialog
 
         Public Overrides Function GetEditStyle(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.Drawing.Design.UITypeEditorEditStyle
             Return Drawing.Design.UITypeEditorEditStyle.Modal
