@@ -473,8 +473,8 @@ Public Class clsCalendarFolder
                 _TimerNextRun = Now
                 _TimerNextRun = _TimerNextRun.AddMinutes(-_TimerNextRun.Minute)
                 _TimerNextRun = _TimerNextRun.AddSeconds(-_TimerNextRun.Second)
-                ' ccTimerSyncBackground is 1440 minutes, 24 hours, so later resyncs run at the same whole
-                ' hour each day.
+                ' ccTimerSyncBackground is 1440 minutes, 24 hours, so later resyncs run at the same
+                ' whole hour each day.
                 _TimerNextRun = _TimerNextRun.AddMinutes(ccTimerSyncBackground)
                 LogActivity(_FullFolderPath & ": Next timer at " & _TimerNextRun.ToString)
                 ResetTimer(_Tmr)

@@ -318,8 +318,8 @@ Public Class clsNoteFolder
         '   Item has been removed, background thread the removal
         Try
             LogActivity(_FullFolderPath & ": Item deleted")
-            ' ItemRemove does not say which item went, so the whole table is checked again. This
-            ' thread is not kept in _BackgroundWorker, so Stop and SynchronizeFolder never wait on it.
+            ' ItemRemove does not say which item went, so the whole table is checked again. Stop
+            ' and SynchronizeFolder never wait on this thread, as it is not kept in _BackgroundWorker.
             Dim deleteworker As New Threading.Thread(New Threading.ThreadStart(AddressOf Me.ProcessDeleted))
             deleteworker.Priority = Threading.ThreadPriority.Lowest
             deleteworker.IsBackground = True
