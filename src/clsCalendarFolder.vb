@@ -315,10 +315,12 @@ Public Class clsCalendarFolder
         sqlAdapter.Fill(tblCalendar)
         lastID = If(tblCalendar.Rows.Count = 0, 0, tblCalendar.Rows(tblCalendar.Rows.Count - 1)("ID"))
 
-        ' Delete command. Occurrences of a series share the EntryID, so Start picks the one row.
-        Dim delcmd As New OleDbCommand("DELETE FROM TblCalendar WHERE FullFolderName = @FullFolderName AND EntryID = @EntryID AND Start = @Start", conn)
+        ' Delete command. Occurrences of a series share the EntryID, so Start picks the one row; a
+        ' row without Start is picked by its EntryID. OLE DB binds by position, so Start comes twice.
+        Dim delcmd As New OleDbCommand("DELETE FROM TblCalendar WHERE FullFolderName = @FullFolderName AND EntryID = @EntryID AND (Start = @Start OR (Start IS NULL AND @Start IS NULL))", conn)
         delcmd.Parameters.Add("@FullFolderName", OleDbType.VarChar, 255, "FullFolderName")
         delcmd.Parameters.Add("@EntryID", OleDbType.VarChar, 255, "EntryID")
+        delcmd.Parameters.Add("@Start", OleDbType.Date, 0, "Start")
         delcmd.Parameters.Add("@Start", OleDbType.Date, 0, "Start")
         sqlAdapter.DeleteCommand = delcmd
 

@@ -48,13 +48,14 @@ Partial Public Class AddInTests
                                                             a.End = Today.AddDays(5).AddHours(1)
                                                         End Sub)
         AddRows(database, "TblCalendar", "Mailbox\Calendar", "GONE", 1, Today)
+        AddRows(database, "TblCalendar", "Mailbox\Calendar", "NO START")
         Dim connection As CalendarProperties = EnabledConnection(Of CalendarProperties)("Calendar", database)
         connection.DaysBack = 5
         connection.DaysForward = 5
         Dim calendar As New clsCalendarFolder(connection)
 
         calendar.SynchronizeFolder()
-        AddInHost.WaitFor(Function() Not Rows(database, "TblCalendar").Any(Function(r) r("EntryID") = "GONE"))
+        AddInHost.WaitFor(Function() Not Rows(database, "TblCalendar").Any(Function(r) r("EntryID") = "GONE" OrElse r("EntryID") = "NO START"))
         calendar.Stop()
 
         Assert.Contains("meeting tomorrow", Subjects(database, "TblCalendar"))
